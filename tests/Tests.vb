@@ -1,0 +1,123 @@
+' Tests of the jobs in ../shared/JOBS.md, through FrmMain and its ReportsManager as the program joins
+' them, on fresh sample servers (stubs/make-servers.sh) for each test. Ends on "N passed, N failed".
+Module Tests
+    Private Passed, Failed As Integer
+    Private ReadOnly Servers As String = Path.Combine(Path.GetTempPath(), "adodb-test-servers")
+
+    Sub Main(ByVal Args() As String)
+        If Args.Length > 0 Then RunProgram(Args(0)) : Return
+        Environment.SetEnvironmentVariable("ADODB_SERVERS", Servers)
+        Environment.SetEnvironmentVariable("PATH", Path.GetFullPath("stubs") & ":" & Environment.GetEnvironmentVariable("PATH"))
+
+        Test("Start opens FrmMain; Exit and Escape end the program", AddressOf StartAndExit)
+        Test("Picking an option lists the server's databases of that kind", AddressOf ListDatabases)
+        Test("Listing: empty server box does nothing, unknown server says so", AddressOf ListDatabasesErrors)
+
+        Console.WriteLine(Passed & " passed, " & Failed & " failed")
+        Environment.Exit(If(Failed = 0, 0, 1))
+    End Sub
+
+    Sub Test(ByVal Name As String, ByVal Body As Action)
+        Process.Start("sh", "stubs/make-servers.sh " & Servers).WaitForExit()
+        Try
+            Body()
+            Passed += 1 : Console.WriteLine("pass: " & Name)
+        Catch Ex As Exception
+            Failed += 1 : Console.WriteLine("FAIL: " & Name & ": " & Ex.Message)
+        End Try
+        For Each F As Form In Application.OpenForms.Cast(Of Form).ToList()
+            F.Dispose()
+        Next
+    End Sub
+
+    Sub Same(ByVal Expected As Object, ByVal Actual As Object)
+        If Not Equals(Expected, Actual) Then Throw New Exception("expected <" & Expected.ToString() & "> but was <" & If(Actual, "Nothing").ToString() & ">")
+    End Sub
+
+    Function Ctl(ByVal F As Control, ByVal Name As String) As Object
+        Return F.Controls.Find(Name, True)(0)
+    End Function
+
+    ' Runs Action, answering each message box it shows with the next of Answers that the box offers,
+    ' else OK; returns the boxes' texts.
+    Function Answering(ByVal Action As Action, ByVal ParamArray Answers() As String) As List(Of String)
+        Dim Texts As New List(Of String)
+        Dim Queue As New Queue(Of String)(Answers)
+        Dim Clock As New Timer With {.Interval = 100}
+        AddHandler Clock.Tick, Sub()
+                                   Dim Box As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(F) F.GetType().Name.Contains("MessageBox"))
+                                   If Box Is Nothing Then Return
+                                   Texts.Add(Box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Box))
+                                   Dim Buttons = Box.Controls.OfType(Of Button)()
+                                   Dim Pick = Buttons.FirstOrDefault(Function(B) Queue.Count > 0 AndAlso B.Text.Replace("&", "") = Queue.Peek())
+                                   If Pick Is Nothing Then Pick = Buttons.First(Function(B) B.Text.Replace("&", "") = "OK") Else Queue.Dequeue()
+                                   Pick.PerformClick()
+                               End Sub
+        Clock.Start()
+        Action()
+        Clock.Stop()
+        Return Texts
+    End Function
+
+    ' A shown FrmMain with Server typed in its server box and, when Opt names one, that option picked.
+    Function Open(Optional ByVal Opt As String = "", Optional ByVal Server As String = "127.0.0.1") As FrmMain
+        Dim F As New FrmMain
+        F.Show()
+        Ctl(F, "TxtIP").Text = Server
+        If Opt <> "" Then Same(0, Answering(Sub() Ctl(F, Opt).Checked = True).Count)
+        Return F
+    End Function
+
+    Function Listed(ByVal F As FrmMain) As String
+        Return String.Join(",", CType(Ctl(F, "CboDataBase"), ComboBox).Items.Cast(Of String))
+    End Function
+
+    ' The child process of StartAndExit: the program's own Main, with a timer that shows its window's
+    ' title and then ends it by Mode (Exit's click or the Escape key).
+    Sub RunProgram(ByVal Mode As String)
+        Dim Clock As New Timer With {.Interval = 500}
+        AddHandler Clock.Tick, Sub()
+                                   Dim F As Form = Application.OpenForms(0)
+                                   Console.WriteLine(F.GetType().Name & ": " & F.Text & "; server box enabled: " & Ctl(F, "TxtIP").Enabled)
+                                   If Mode = "exit" Then
+                                       Ctl(F, "CmdExit").PerformClick()
+                                   Else
+                                       F.GetType().GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(F, {New KeyEventArgs(Keys.Escape)})
+                                   End If
+                                   Console.WriteLine("still running")
+                               End Sub
+        Clock.Start()
+        GetType(FrmMain).Assembly.EntryPoint.Invoke(Nothing, Nothing)
+    End Sub
+
+    Sub StartAndExit()
+        For Each Mode As String In {"exit", "escape"}
+            Dim P As Process = Process.Start(New ProcessStartInfo("mono", """" & Assembly.GetEntryAssembly().Location & """ " & Mode) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            If Not P.WaitForExit(30000) Then P.Kill() : Throw New Exception(Mode & " did not end the program")
+            Same("FrmMain: THE MASTER DATABASE ONLINE UPDATE; server box enabled: False" & vbLf, P.StandardOutput.ReadToEnd())
+        Next
+    End Sub
+
+    Sub ListDatabases()
+        Dim F As FrmMain = Open("OptMaster")
+        Same(True, Ctl(F, "TxtIP").Enabled)
+        Same("HeadOffice", Listed(F))
+        Ctl(F, "OptPOS").Checked = True
+        Same("Branch1_POS,Branch2_POS", Listed(F))
+    End Sub
+
+    Sub ListDatabasesErrors()
+        Dim F As FrmMain = Open("OptPOS", "")
+        Same("", Listed(F))
+        ' Leaving the server box lists the databases of the server typed in.
+        Dim Box As TextBox = Ctl(F, "TxtIP")
+        Box.Focus()
+        Box.Text = "127.0.0.1"
+        Ctl(F, "CboDataBase").Focus()
+        Same("Branch1_POS,Branch2_POS", Listed(F))
+
+        Dim G As FrmMain = Open("", "10.9.9.9")
+        Dim Texts As List(Of String) = Answering(Sub() Ctl(G, "OptMaster").Checked = True)
+        Same("SQL Server 10.9.9.9 does not exist or can't be reached.|Could not connect to defined server.", String.Join("|", Texts))
+    End Sub
+End Module
