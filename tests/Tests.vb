@@ -12,6 +12,10 @@ Module Tests
         Test("Start opens FrmMain; Exit and Escape end the program", AddressOf StartAndExit)
         Test("Picking an option lists the server's databases of that kind", AddressOf ListDatabases)
         Test("Listing: empty server box does nothing, unknown server says so", AddressOf ListDatabasesErrors)
+        Test("Start Database Update runs the scripts on the chosen database", AddressOf DatabaseUpdate)
+        Test("Update: the checks, no scripts, a failing script", AddressOf DatabaseUpdateErrors)
+        Test("Get last version saves the BIN blob", AddressOf LastVersion)
+        Test("Get last version: no option, No at the confirmation", AddressOf LastVersionErrors)
 
         Console.WriteLine(Passed & " passed, " & Failed & " failed")
         Environment.Exit(If(Failed = 0, 0, 1))
@@ -68,6 +72,29 @@ Module Tests
         Return F
     End Function
 
+    ' Runs Sql on the sample database Db ("server/catalog") and returns its rows' first column.
+    Function Query(ByVal Db As String, ByVal Sql As String) As List(Of Object)
+        AppDomain.CurrentDomain.SetData("DataDirectory", Path.Combine(Servers, Path.GetDirectoryName(Db)))
+        Using Cn As New SqliteConnection("Data Source=|DataDirectory|/" & Path.GetFileName(Db) & ".db")
+            Cn.Open()
+            Dim Rows As New List(Of Object)
+            Using R As SqliteDataReader = New SqliteCommand(Sql, Cn).ExecuteReader()
+                While R.Read()
+                    Rows.Add(R(0))
+                End While
+            End Using
+            Return Rows
+        End Using
+    End Function
+
+    Function Joined(ByVal Db As String, ByVal Sql As String) As String
+        Return String.Join(",", Query(Db, Sql))
+    End Function
+
+    Function Click(ByVal F As Control, ByVal Name As String, ByVal ParamArray Answers() As String) As String
+        Return String.Join("|", Answering(Sub() Ctl(F, Name).PerformClick(), Answers))
+    End Function
+
     Function Listed(ByVal F As FrmMain) As String
         Return String.Join(",", CType(Ctl(F, "CboDataBase"), ComboBox).Items.Cast(Of String))
     End Function
@@ -119,5 +146,53 @@ Module Tests
         Dim G As FrmMain = Open("", "10.9.9.9")
         Dim Texts As List(Of String) = Answering(Sub() Ctl(G, "OptMaster").Checked = True)
         Same("SQL Server 10.9.9.9 does not exist or can't be reached.|Could not connect to defined server.", String.Join("|", Texts))
+    End Sub
+
+    Sub DatabaseUpdate()
+        Dim F As FrmMain = Open("OptPOS")
+        Ctl(F, "CboDataBase").SelectedItem = "Branch1_POS"
+        Same("Update Completeed successfully.", Click(F, "CmdDatabaseUpdate"))
+        Same("2", Joined("127.0.0.1/Branch1_POS", "select Script from UpdateLog"))
+        Same("1", Joined("127.0.0.1/Branch1_POS", "select count(*) from pragma_table_info('Header') where name = 'Discount'"))
+        Same("0", Joined("127.0.0.1/Branch2_POS", "select count(*) from sqlite_master where name = 'UpdateLog'"))
+        Same(3, Ctl(F, "PB").Value)
+    End Sub
+
+    Sub DatabaseUpdateErrors()
+        Same("Select option first.", Click(Open(), "CmdDatabaseUpdate"))
+        Same("Type Server IP.", Click(Open("OptPOS", ""), "CmdDatabaseUpdate"))
+        Dim F As FrmMain = Open("OptPOS")
+        Same("Select database to update.", Click(F, "CmdDatabaseUpdate"))
+        Ctl(F, "CboDataBase").SelectedItem = "Branch1_POS"
+        File.Move(Path.Combine(Servers, "127.0.0.1/Branch1_POS.db"), Path.Combine(Servers, "127.0.0.1/Gone.db"))
+        Same("Invalid database selected.", Click(F, "CmdDatabaseUpdate"))
+
+        ' A failing script stops the update; the scripts before it stay applied.
+        Ctl(F, "CboDataBase").SelectedItem = "Branch2_POS"
+        Query("db.controller.example,1090/CONTROLLER", "update POSScript set Script = 'insert into Missing values (1)' where ID = 2")
+        Same(True, Click(F, "CmdDatabaseUpdate") Like "*no such table: Missing" & vbCrLf & "RecordID : 2|*no such table: Missing")
+        Same("0", Joined("127.0.0.1/Branch2_POS", "select count(*) from UpdateLog"))
+        Same("0", Joined("127.0.0.1/Branch2_POS", "select count(*) from pragma_table_info('Header') where name = 'Discount'"))
+
+        Query("db.controller.example,1090/CONTROLLER", "delete from POSScript")
+        Same("No update is available.", Click(F, "CmdDatabaseUpdate"))
+        Same(True, F.IsDisposed)
+    End Sub
+
+    Sub LastVersion()
+        Dim Saved As String = Path.Combine(Application.StartupPath, "THE_MASTER_Last_Version.ZIP")
+        Dim F As FrmMain = Open("OptMaster")
+        Same("This may take several time depending on your iternet connection." & vbCrLf & "Continue|" &
+             "Last version downloadded sucessfully to:" & vbCrLf & Application.StartupPath & "\THE_MASTER_Last_Version.ZIP", Click(F, "CmdLastVersion", "Yes"))
+        Dim Blob As Byte() = Query("db.controller.example,1090/CONTROLLER", "select [Master] from BIN")(0)
+        Same(True, Blob.SequenceEqual(File.ReadAllBytes(Saved)))
+    End Sub
+
+    Sub LastVersionErrors()
+        Same("Select option first.", Click(Open(), "CmdLastVersion"))
+        Dim Saved As String = Path.Combine(Application.StartupPath, "POS_Last_Version.ZIP")
+        File.Delete(Saved)
+        Click(Open("OptPOS"), "CmdLastVersion", "No")
+        Same(False, File.Exists(Saved))
     End Sub
 End Module

@@ -59,7 +59,9 @@ Friend Module Server
         Else
             Dim DbFile As String = Path.Combine(Folder, Catalog & ".db")
             If Not File.Exists(DbFile) Then Throw New Exception("Cannot open database """ & Catalog & """ on " & Parts("Data Source") & ".")
-            Cn = New SqliteConnection("Data Source=" & DbFile & ";FailIfMissing=True")
+            ' A comma breaks Mono.Data.Sqlite's connection string, so the folder goes in as its DataDirectory.
+            AppDomain.CurrentDomain.SetData("DataDirectory", Folder)
+            Cn = New SqliteConnection("Data Source=|DataDirectory|/" & Catalog & ".db;FailIfMissing=True")
             Cn.Open()
         End If
         Return Cn
