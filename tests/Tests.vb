@@ -16,6 +16,13 @@ Module Tests
         Test("Update: the checks, no scripts, a failing script", AddressOf DatabaseUpdateErrors)
         Test("Get last version saves the BIN blob", AddressOf LastVersion)
         Test("Get last version: no option, No at the confirmation", AddressOf LastVersionErrors)
+        Test("Manage Reports lists the database's reports", AddressOf ManageReports)
+        Test("Manage Reports: the checks", AddressOf ManageReportsErrors)
+        Test("Syncronize All pulls the head office's POS reports", AddressOf SyncronizeAll)
+        Test("Syncronize All: No, no head office, Master reports, nothing to pull", AddressOf SyncronizeAllBranches)
+        Test("Update This Report Online changes that report alone", AddressOf UpdateReportOnline)
+        Test("Save Report As writes the report's Data", AddressOf SaveReportAs)
+        Test("Back shows the main panel", AddressOf Back)
 
         Console.WriteLine(Passed & " passed, " & Failed & " failed")
         Environment.Exit(If(Failed = 0, 0, 1))
@@ -43,12 +50,18 @@ Module Tests
     End Function
 
     ' Runs Action, answering each message box it shows with the next of Answers that the box offers,
-    ' else OK; returns the boxes' texts.
+    ' else OK, and each file dialog with the next of Answers as the file's name; returns the boxes' texts.
     Function Answering(ByVal Action As Action, ByVal ParamArray Answers() As String) As List(Of String)
         Dim Texts As New List(Of String)
         Dim Queue As New Queue(Of String)(Answers)
         Dim Clock As New Timer With {.Interval = 100}
         AddHandler Clock.Tick, Sub()
+                                   Dim Dialog As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(F) F.GetType().Name = "DialogForm")
+                                   If Dialog IsNot Nothing Then
+                                       Dim Owner As Object = Dialog.GetType().GetField("owner", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Dialog)
+                                       GetType(FileDialog).GetField("fileNameComboBox", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Owner).Text = Queue.Dequeue()
+                                       GetType(FileDialog).GetField("openSaveButton", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Owner).PerformClick()
+                                   End If
                                    Dim Box As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(F) F.GetType().Name.Contains("MessageBox"))
                                    If Box Is Nothing Then Return
                                    Texts.Add(Box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Box))
@@ -194,5 +207,83 @@ Module Tests
         File.Delete(Saved)
         Click(Open("OptPOS"), "CmdLastVersion", "No")
         Same(False, File.Exists(Saved))
+    End Sub
+
+    ' FrmMain with the reports panel of Db shown, and the report named Selected selected in its list.
+    Function Reports(ByVal Opt As String, ByVal Db As String, Optional ByVal Selected As String = "") As FrmMain
+        Dim F As FrmMain = Open(Opt)
+        Ctl(F, "CboDataBase").SelectedItem = Db
+        Same("", Click(F, "CmdReports"))
+        If Selected <> "" Then CType(Ctl(F, "LV"), ListView).FindItemWithText(Selected).Selected = True
+        Return F
+    End Function
+
+    Function Listed(ByVal Manager As Control) As String
+        Return String.Join(",", CType(Ctl(Manager, "LV"), ListView).Items.Cast(Of ListViewItem).Select(Function(I) I.Text))
+    End Function
+
+    Function Menu(ByVal F As FrmMain, ByVal Item As String, ByVal ParamArray Answers() As String) As String
+        Return String.Join("|", Answering(Sub() CType(Ctl(F, "LV"), ListView).ContextMenuStrip.Items(Item).PerformClick(), Answers))
+    End Function
+
+    Function ReportData(ByVal Db As String) As String
+        Return Joined("127.0.0.1/" & Db, "select Name || '=' || cast(Data as text) from reports order by Name")
+    End Function
+
+    Sub ManageReports()
+        Dim F As FrmMain = Reports("OptPOS", "Branch1_POS")
+        Same(True, Ctl(F, "ReportsManager1").Visible)
+        Same(False, Ctl(F, "Panel1").Visible)
+        Same("Daily Sales,Z Report", Listed(Ctl(F, "ReportsManager1")))
+    End Sub
+
+    Sub ManageReportsErrors()
+        Same("Select option first.", Click(Open(), "CmdReports"))
+        Dim F As FrmMain = Open("OptMaster")
+        Ctl(F, "CboDataBase").SelectedItem = "HeadOffice"
+        File.Delete(Path.Combine(Servers, "127.0.0.1/HeadOffice.db"))
+        Same("Invalid database selected.", Click(F, "CmdReports"))
+        Same(False, Ctl(F, "ReportsManager1").Visible)
+    End Sub
+
+    Sub SyncronizeAll()
+        Dim F As FrmMain = Reports("OptPOS", "Branch1_POS")
+        Same("Are you sure ?|Request Complete.", Click(F, "CmdSyncronizeAll", "Yes"))
+        Same("Cash Drawer=cash drawer,Daily Sales=new daily sales,Z Report=z report", ReportData("Branch1_POS"))
+        Same("Cash Drawer,Daily Sales,Z Report", Listed(Ctl(F, "ReportsManager1")))
+    End Sub
+
+    Sub SyncronizeAllBranches()
+        Dim Pos As FrmMain = Reports("OptPOS", "Branch1_POS")
+        Same("Are you sure ?", Click(Pos, "CmdSyncronizeAll", "No"))
+        Same("Daily Sales=old daily sales,Z Report=z report", ReportData("Branch1_POS"))
+        Same("Are you sure ?|Head Office DB Name Not Set.", Click(Reports("OptPOS", "Branch2_POS"), "CmdSyncronizeAll", "Yes"))
+        Same("Daily Sales=branch 2 daily sales,X Report=x report", ReportData("Branch2_POS"))
+
+        Dim Master As FrmMain = Reports("OptMaster", "HeadOffice")
+        Same("Are you sure ?|Request Complete.", Click(Master, "CmdSyncronizeAll", "Yes"))
+        Same("Item List=item list,Stock Balance=new stock balance,Transfers=transfers", ReportData("HeadOffice"))
+        Query("db.controller.example,1090/CONTROLLER", "delete from VwFullReportMap where IsPOSReport = 0")
+        Same("Are you sure ?|No update available for reports.", Click(Master, "CmdSyncronizeAll", "Yes"))
+    End Sub
+
+    Sub UpdateReportOnline()
+        Dim F As FrmMain = Reports("OptPOS", "Branch1_POS", "Daily Sales")
+        Same("Are you sure ?|Request Complete.", Menu(F, "UpdateReportOnlineToolStripMenuItem", "Yes"))
+        Same("Daily Sales=new daily sales,Z Report=z report", ReportData("Branch1_POS"))
+    End Sub
+
+    Sub SaveReportAs()
+        Dim Saved As String = Path.Combine(Servers, "saved report")
+        Dim F As FrmMain = Reports("OptMaster", "HeadOffice", "Stock Balance")
+        Same("Report Saved Successfully to :" & vbCrLf & Saved, Menu(F, "SaveReportAsToolStripMenuItem", Saved))
+        Same("old stock balance", File.ReadAllText(Saved))
+    End Sub
+
+    Sub Back()
+        Dim F As FrmMain = Reports("OptPOS", "Branch2_POS")
+        Click(F, "CmdBack")
+        Same(False, Ctl(F, "ReportsManager1").Visible)
+        Same(True, Ctl(F, "Panel1").Visible)
     End Sub
 End Module
