@@ -218,7 +218,7 @@ Module Tests
         Return F
     End Function
 
-    Function Listed(ByVal Manager As Control) As String
+    Function ReportsListed(ByVal Manager As Control) As String
         Return String.Join(",", CType(Ctl(Manager, "LV"), ListView).Items.Cast(Of ListViewItem).Select(Function(I) I.Text))
     End Function
 
@@ -234,7 +234,7 @@ Module Tests
         Dim F As FrmMain = Reports("OptPOS", "Branch1_POS")
         Same(True, Ctl(F, "ReportsManager1").Visible)
         Same(False, Ctl(F, "Panel1").Visible)
-        Same("Daily Sales,Z Report", Listed(Ctl(F, "ReportsManager1")))
+        Same("Daily Sales,Z Report", ReportsListed(Ctl(F, "ReportsManager1")))
     End Sub
 
     Sub ManageReportsErrors()
@@ -250,7 +250,7 @@ Module Tests
         Dim F As FrmMain = Reports("OptPOS", "Branch1_POS")
         Same("Are you sure ?|Request Complete.", Click(F, "CmdSyncronizeAll", "Yes"))
         Same("Cash Drawer=cash drawer,Daily Sales=new daily sales,Z Report=z report", ReportData("Branch1_POS"))
-        Same("Cash Drawer,Daily Sales,Z Report", Listed(Ctl(F, "ReportsManager1")))
+        Same("Cash Drawer,Daily Sales,Z Report", ReportsListed(Ctl(F, "ReportsManager1")))
     End Sub
 
     Sub SyncronizeAllBranches()
