@@ -16,7 +16,7 @@ Public Class FrmMain
         Dim StrSql As String
         If Trim(TxtIP.Text) = "" Then Exit Sub
         CboDataBase.Items.Clear()
-        StrSql = "Provider=SQLOLEDB.1;Password=YOUR_PASSWORD;Persist Security Info=True;User ID=sa;" & _
+        StrSql = "Provider=SQLOLEDB.1;" & System.Configuration.ConfigurationManager.AppSettings("ServerLogin") & ";" & _
             "Initial Catalog=" & "Master" & _
             ";Data Source=" & Me.TxtIP.Text
 
@@ -56,7 +56,7 @@ L0:
         Dim StrFilePath As String = Application.StartupPath & "\" & (IIf(OptMaster.Checked, "THE_MASTER_Last_Version.ZIP", "POS_Last_Version.ZIP"))
         Dim Rs As ADODB.Recordset = CreateObject("ADODB.RECORDSET")
         Rs.Open("select " & IIf(OptMaster.Checked, "[Master]", "[POS]") & "from [BIN] As FileBin ", _
-        "Provider=SQLOLEDB.1;Persist Security Info=False;User ID=controller_user;Password = YOUR_PASSWORD;" & _
+        "Provider=SQLOLEDB.1;" & System.Configuration.ConfigurationManager.AppSettings("ControllerLogin") & ";" & _
             "Initial Catalog=CONTROLLER;Data Source=db.controller.example,1090", 3, 3)
         Dim Stream As ADODB.Stream = CreateObject("ADODB.Stream")
         With Stream
@@ -104,7 +104,7 @@ L0:
         Dim FileRecordSet As ADODB.Recordset = New ADODB.Recordset
         Dim StrSql As String
 
-        StrSql = "Provider=SQLOLEDB.1;Password=YOUR_PASSWORD;Persist Security Info=True;User ID=sa;" & _
+        StrSql = "Provider=SQLOLEDB.1;" & System.Configuration.ConfigurationManager.AppSettings("ServerLogin") & ";" & _
             "Initial Catalog=" & StrDbName & _
             ";Data Source= " & Trim(Me.TxtIP.Text)
 
@@ -167,7 +167,7 @@ L0:
             .CursorLocation = ADODB.CursorLocationEnum.adUseClient
             .LockType = ADODB.LockTypeEnum.adLockBatchOptimistic
             StrSql = "Select * from  " & StrTable & " ORDER BY ID"
-            .Open(StrSql, "Provider=SQLOLEDB.1;Persist Security Info=False;User ID=controller_user;Password = YOUR_PASSWORD;" & _
+            .Open(StrSql, "Provider=SQLOLEDB.1;" & System.Configuration.ConfigurationManager.AppSettings("ControllerLogin") & ";" & _
                 "Initial Catalog=CONTROLLER;Data Source=db.controller.example,1090", ADODB.CursorTypeEnum.adOpenStatic)
             .ActiveConnection = Nothing
         End With
@@ -188,7 +188,7 @@ L0:
             Me.PB.Maximum = RsUpdate.RecordCount
             Me.PB.Value = 0
 
-            .Open("Provider=SQLOLEDB.1;Password=YOUR_PASSWORD;Persist Security Info=True;User ID=sa;" & _
+            .Open("Provider=SQLOLEDB.1;" & System.Configuration.ConfigurationManager.AppSettings("ServerLogin") & ";" & _
             "Initial Catalog=" & Me.CboDataBase.Text & _
             ";Data Source= " & Trim(Me.TxtIP.Text))
 
@@ -196,6 +196,7 @@ L0:
 
             Do Until RsUpdate.EOF = True
                 .BeginTrans()
+                blnCommitTrans = True
                 lngID = RsUpdate.Fields("ID").Value
                 StrUpdate = RsUpdate.Fields("Script").Value & ""
 
@@ -203,7 +204,6 @@ L0:
                     .Execute(StrUpdate)
                 End If
 
-                blnCommitTrans = True
                 .CommitTrans()
 
                 blnCommitTrans = False
@@ -233,6 +233,7 @@ L0:
             If blnCommitTrans = True Then
                 Cn.RollbackTrans()
             End If
+            Cn.Close()
         End If
 
         Cn = Nothing

@@ -41,7 +41,7 @@ Public Class ReportsManager
         LV.Items.Clear()
         ' LocalCn is only assigned here. Synchronizing and saving both reuse it, so Run must be
         ' called after ServerIP and DBName are set.
-        LocalCn = "Provider=SQLOLEDB.1;Password=<password>;Persist Security Info=True;User ID=sa;Initial Catalog=" & DBName & ";Data Source= " & ServerIP
+        LocalCn = "Provider=SQLOLEDB.1;" & System.Configuration.ConfigurationManager.AppSettings("ServerLogin") & ";Initial Catalog=" & DBName & ";Data Source= " & ServerIP
         Dim Rs As New ADODB.Recordset
         Rs.Open("select * from reports Order By Name", LocalCn, Options:=ADODB.CommandTypeEnum.adCmdText)
         While Not Rs.EOF
@@ -94,7 +94,7 @@ Hell:
 
         Dim Rs1 As New ADODB.Recordset
         With Rs1
-            .Open(Sql, "Provider=SQLOLEDB.1;Persist Security Info=False;User ID=controller_user;Password = <password>;Initial Catalog=CONTROLLER;Data Source=sql.example,1090", ADODB.CursorLocationEnum.adUseClient, ADODB.LockTypeEnum.adLockOptimistic)
+            .Open(Sql, "Provider=SQLOLEDB.1;" & System.Configuration.ConfigurationManager.AppSettings("ControllerLogin") & ";Initial Catalog=CONTROLLER;Data Source=sql.example,1090", ADODB.CursorLocationEnum.adUseClient, ADODB.LockTypeEnum.adLockOptimistic)
             If .BOF And .EOF Then
                 .Close() : Rs1 = Nothing
                 MsgBox("No update available for reports.", MsgBoxStyle.Exclamation)
@@ -116,7 +116,7 @@ Hell:
             ' Find searches from the current row onward, so the cursor is rewound for each report.
             ' The rewind is skipped on an empty table, where MoveFirst would raise an error.
             If Not (RsTmp.BOF And RsTmp.EOF) Then RsTmp.MoveFirst()
-            RsTmp.Find("Name = '" & Rs1.Fields("Name").Value & "'", 0, ADODB.SearchDirectionEnum.adSearchForward)
+            RsTmp.Find("Name = '" & Replace(Rs1.Fields("Name").Value, "'", "''") & "'", 0, ADODB.SearchDirectionEnum.adSearchForward)
             ' A failed Find leaves the cursor at EOF. Only then is a new row added; otherwise the
             ' matching local row's Name and Data are overwritten.
             If RsTmp.EOF Then RsTmp.AddNew()
@@ -163,8 +163,7 @@ Hell:
         With Sfd
             .OverwritePrompt = True
             .FileName = LV.SelectedItems(0).Text
-            .ShowDialog()
-            SS = .FileName
+            If .ShowDialog() = DialogResult.OK Then SS = .FileName
         End With
         Sfd.Dispose() : Sfd = Nothing
         If SS = "" Then Exit Sub

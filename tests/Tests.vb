@@ -50,7 +50,8 @@ Module Tests
     End Function
 
     ' Runs Action, answering each message box it shows with the next of Answers that the box offers,
-    ' else OK, and each file dialog with the next of Answers as the file's name; returns the boxes' texts.
+    ' else OK, and each file dialog with the next of Answers as the file's name, or "Cancel" to cancel it;
+    ' returns the boxes' texts.
     Function Answering(ByVal Action As Action, ByVal ParamArray Answers() As String) As List(Of String)
         Dim Texts As New List(Of String)
         Dim Queue As New Queue(Of String)(Answers)
@@ -59,8 +60,8 @@ Module Tests
                                    Dim Dialog As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(F) F.GetType().Name = "DialogForm")
                                    If Dialog IsNot Nothing Then
                                        Dim Owner As Object = Dialog.GetType().GetField("owner", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Dialog)
-                                       GetType(FileDialog).GetField("fileNameComboBox", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Owner).Text = Queue.Dequeue()
-                                       GetType(FileDialog).GetField("openSaveButton", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Owner).PerformClick()
+                                       GetType(FileDialog).GetField("fileNameComboBox", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Owner).Text = Queue.Peek()
+                                       GetType(FileDialog).GetField(If(Queue.Dequeue() = "Cancel", "cancelButton", "openSaveButton"), BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Owner).PerformClick()
                                    End If
                                    Dim Box As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(F) F.GetType().Name.Contains("MessageBox"))
                                    If Box Is Nothing Then Return
@@ -180,12 +181,14 @@ Module Tests
         File.Move(Path.Combine(Servers, "127.0.0.1/Branch1_POS.db"), Path.Combine(Servers, "127.0.0.1/Gone.db"))
         Same("Invalid database selected.", Click(F, "CmdDatabaseUpdate"))
 
-        ' A failing script stops the update; the scripts before it stay applied.
+        ' A failing script stops the update; the scripts before it stay applied, its own changes are rolled
+        ' back and the database is left free.
         Ctl(F, "CboDataBase").SelectedItem = "Branch2_POS"
-        Query("db.controller.example,1090/CONTROLLER", "update POSScript set Script = 'insert into Missing values (1)' where ID = 2")
+        Query("db.controller.example,1090/CONTROLLER", "update POSScript set Script = Script || '; insert into Missing values (1)' where ID = 2")
         Same(True, Click(F, "CmdDatabaseUpdate") Like "*no such table: Missing" & vbCrLf & "RecordID : 2|*no such table: Missing")
         Same("0", Joined("127.0.0.1/Branch2_POS", "select count(*) from UpdateLog"))
         Same("0", Joined("127.0.0.1/Branch2_POS", "select count(*) from pragma_table_info('Header') where name = 'Discount'"))
+        Query("127.0.0.1/Branch2_POS", "insert into Expenses values (1, 5)")
 
         Query("db.controller.example,1090/CONTROLLER", "delete from POSScript")
         Same("No update is available.", Click(F, "CmdDatabaseUpdate"))
@@ -247,10 +250,11 @@ Module Tests
     End Sub
 
     Sub SyncronizeAll()
+        Query("db.controller.example,1090/CONTROLLER", "insert into VwFullReportMap values ('Manager''s Report', cast('manager' as blob), 1, 'HeadOffice')")
         Dim F As FrmMain = Reports("OptPOS", "Branch1_POS")
         Same("Are you sure ?|Request Complete.", Click(F, "CmdSyncronizeAll", "Yes"))
-        Same("Cash Drawer=cash drawer,Daily Sales=new daily sales,Z Report=z report", ReportData("Branch1_POS"))
-        Same("Cash Drawer,Daily Sales,Z Report", ReportsListed(Ctl(F, "ReportsManager1")))
+        Same("Cash Drawer=cash drawer,Daily Sales=new daily sales,Manager's Report=manager,Z Report=z report", ReportData("Branch1_POS"))
+        Same("Cash Drawer,Daily Sales,Manager's Report,Z Report", ReportsListed(Ctl(F, "ReportsManager1")))
     End Sub
 
     Sub SyncronizeAllBranches()
@@ -278,6 +282,9 @@ Module Tests
         Dim F As FrmMain = Reports("OptMaster", "HeadOffice", "Stock Balance")
         Same("Report Saved Successfully to :" & vbCrLf & Saved, Menu(F, "SaveReportAsToolStripMenuItem", Saved))
         Same("old stock balance", File.ReadAllText(Saved))
+        File.Delete(Saved)
+        Same("", Menu(F, "SaveReportAsToolStripMenuItem", "Cancel"))
+        Same(0, Directory.GetFiles(Servers).Length + Directory.GetFiles(".", "Stock Balance").Length)
     End Sub
 
     Sub Back()

@@ -142,13 +142,14 @@ Public Class Recordset
         Return Table.Rows(Position)
     End Function
 
-    ' Takes the form "Column = 'value'" and searches from the current row on; no match leaves EOF.
+    ' Takes the form "Column = 'value'", where '' stands for ' in the value, and searches from the
+    ' current row on; no match leaves EOF.
     Public Sub Find(ByVal Criteria As String, Optional ByVal SkipRecords As Integer = 0, Optional ByVal SearchDirection As Integer = 1)
-        Dim Criterion As Match = Regex.Match(Criteria, "^\s*(\w+)\s*=\s*'(.*)'\s*$", RegexOptions.Singleline)
+        Dim Criterion As Match = Regex.Match(Criteria, "^\s*(\w+)\s*=\s*'((?:[^']|'')*)'\s*$", RegexOptions.Singleline)
         If Not Criterion.Success Then Throw New Exception("Find does not take: " & Criteria)
         Dim Col As DataColumn = Column(Criterion.Groups(1).Value)
         Position += SkipRecords
-        While Not EOF AndAlso Not String.Equals(Table.Rows(Position)(Col) & "", Criterion.Groups(2).Value, StringComparison.OrdinalIgnoreCase)
+        While Not EOF AndAlso Not String.Equals(Table.Rows(Position)(Col) & "", Criterion.Groups(2).Value.Replace("''", "'"), StringComparison.OrdinalIgnoreCase)
             Position += 1
         End While
     End Sub
