@@ -148,8 +148,9 @@ Public Class Recordset
         Dim Criterion As Match = Regex.Match(Criteria, "^\s*(\w+)\s*=\s*'((?:[^']|'')*)'\s*$", RegexOptions.Singleline)
         If Not Criterion.Success Then Throw New Exception("Find does not take: " & Criteria)
         Dim Col As DataColumn = Column(Criterion.Groups(1).Value)
+        Dim Value As String = Criterion.Groups(2).Value.Replace("''", "'")
         Position += SkipRecords
-        While Not EOF AndAlso Not String.Equals(Table.Rows(Position)(Col) & "", Criterion.Groups(2).Value.Replace("''", "'"), StringComparison.OrdinalIgnoreCase)
+        While Not EOF AndAlso Not String.Equals(Table.Rows(Position)(Col) & "", Value, StringComparison.OrdinalIgnoreCase)
             Position += 1
         End While
     End Sub
