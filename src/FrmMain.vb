@@ -57,13 +57,13 @@ L0:
         Dim Rs As ADODB.Recordset = CreateObject("ADODB.RECORDSET")
         Rs.Open("select " & IIf(OptMaster.Checked, "[Master]", "[POS]") & "from [BIN] As FileBin ", _
         "Provider=SQLOLEDB.1;" & System.Configuration.ConfigurationManager.AppSettings("ControllerLogin") & ";" & _
-            "Initial Catalog=CONTROLLER;Data Source=db.controller.example,1090", 3, 3)
+            "Initial Catalog=CONTROLLER;Data Source=db.controller.example,1090", ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockOptimistic)
         Dim Stream As ADODB.Stream = CreateObject("ADODB.Stream")
         With Stream
-            .Type = 1
+            .Type = ADODB.StreamTypeEnum.adTypeBinary
             .Open()
             .Write(Rs.Fields(0).Value)
-            .SaveToFile(StrFilePath, 2)
+            .SaveToFile(StrFilePath, ADODB.SaveOptionsEnum.adSaveCreateOverWrite)
             .Close()
         End With
         Stream = Nothing
