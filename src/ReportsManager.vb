@@ -157,7 +157,6 @@ Hell:
         If LV.SelectedItems(0) Is Nothing Then Exit Sub
         ' Tag holds the ID stored by LoadReports. Val returns 0 for a non-numeric tag.
         Dim RepID As Integer = Val(CStr(LV.SelectedItems(0).Tag))
-        Dim RptFileName As Integer = Val(CStr(LV.SelectedItems(0).Tag))
         Dim SS As String
         Dim Sfd As New SaveFileDialog
         With Sfd
