@@ -13,15 +13,15 @@ Public Class FrmMain
         On Error GoTo L0
         Dim FileRecordSet As ADODB.Recordset
         Dim StrDBName As String
-        Dim StrSql As String
+        Dim StrConnection As String
         If Trim(TxtIP.Text) = "" Then Exit Sub
         CboDataBase.Items.Clear()
-        StrSql = "Provider=SQLOLEDB.1;" & System.Configuration.ConfigurationManager.AppSettings("ServerLogin") & ";" & _
+        StrConnection = "Provider=SQLOLEDB.1;" & System.Configuration.ConfigurationManager.AppSettings("ServerLogin") & ";" & _
             "Initial Catalog=" & "Master" & _
             ";Data Source=" & Me.TxtIP.Text
 
         FileRecordSet = New ADODB.Recordset
-        FileRecordSet.Open("Select * from sysdatabases where name not in ('Master','TempDB','Model','MSDB')", StrSql)
+        FileRecordSet.Open("Select * from sysdatabases where name not in ('Master','TempDB','Model','MSDB')", StrConnection)
 
         While Not FileRecordSet.EOF
             StrDBName = FileRecordSet.Fields("Name").Value
@@ -102,25 +102,25 @@ L0:
     Private Function DatabaseValidated(ByVal StrDbName As String) As Boolean
         On Error GoTo L0
         Dim FileRecordSet As ADODB.Recordset = New ADODB.Recordset
-        Dim StrSql As String
+        Dim StrConnection As String
 
-        StrSql = "Provider=SQLOLEDB.1;" & System.Configuration.ConfigurationManager.AppSettings("ServerLogin") & ";" & _
+        StrConnection = "Provider=SQLOLEDB.1;" & System.Configuration.ConfigurationManager.AppSettings("ServerLogin") & ";" & _
             "Initial Catalog=" & StrDbName & _
             ";Data Source= " & Trim(Me.TxtIP.Text)
 
 
         If Me.OptMaster.Checked Then
-            FileRecordSet.Open("Select top 1 * from PostStk", StrSql)
+            FileRecordSet.Open("Select top 1 * from PostStk", StrConnection)
             FileRecordSet.Close()
 
-            FileRecordSet.Open("Select top 1 * from TransactionsDetails", StrSql)
+            FileRecordSet.Open("Select top 1 * from TransactionsDetails", StrConnection)
             FileRecordSet.Close()
             FileRecordSet = Nothing
         Else
-            FileRecordSet.Open("Select top 1 * from Header", StrSql)
+            FileRecordSet.Open("Select top 1 * from Header", StrConnection)
             FileRecordSet.Close()
 
-            FileRecordSet.Open("Select top 1 * from Expenses", StrSql)
+            FileRecordSet.Open("Select top 1 * from Expenses", StrConnection)
             FileRecordSet.Close()
             FileRecordSet = Nothing
         End If
