@@ -157,15 +157,15 @@ Hell:
         If LV.SelectedItems(0) Is Nothing Then Exit Sub
         ' Tag holds the ID stored by LoadReports. Val returns 0 for a non-numeric tag.
         Dim RepID As Integer = Val(CStr(LV.SelectedItems(0).Tag))
-        Dim SS As String
+        Dim FilePath As String
         Dim Sfd As New SaveFileDialog
         With Sfd
             .OverwritePrompt = True
             .FileName = LV.SelectedItems(0).Text
-            If .ShowDialog() = DialogResult.OK Then SS = .FileName
+            If .ShowDialog() = DialogResult.OK Then FilePath = .FileName
         End With
         Sfd.Dispose() : Sfd = Nothing
-        If SS = "" Then Exit Sub
+        If FilePath = "" Then Exit Sub
         Dim Rs As New ADODB.Recordset
         Rs.Open("Select * From Reports Where ID = " & RepID, LocalCn, Options:=ADODB.CommandTypeEnum.adCmdText)
         Dim S As New ADODB.Stream
@@ -173,11 +173,11 @@ Hell:
             .Type = ADODB.StreamTypeEnum.adTypeBinary
             .Open()
             .Write(Rs.Fields("Data").Value)
-            .SaveToFile(SS, ADODB.SaveOptionsEnum.adSaveCreateOverWrite)
+            .SaveToFile(FilePath, ADODB.SaveOptionsEnum.adSaveCreateOverWrite)
             .Close()
         End With : S = Nothing
         Rs.Close() : Rs = Nothing
-        MsgBox("Report Saved Successfully to :" & vbNewLine & SS)
+        MsgBox("Report Saved Successfully to :" & vbNewLine & FilePath)
         Exit Sub
 Hell:
         MsgBox(Err.Description, MsgBoxStyle.Critical)
